@@ -1,0 +1,60 @@
+Imports System
+Imports CrystalDecisions.CrystalReports.Engine
+Imports CrystalDecisions.ReportSource
+Imports CrystalDecisions.Shared
+Imports System.ComponentModel
+
+<ToolboxBitmapAttribute(GetType(ExportOptions), "report.bmp")> _
+Public Class CachedrptStockPalletByLoction
+    Inherits System.ComponentModel.Component
+    Implements ICachedReport
+
+    ' Methods
+    Public Sub New()
+        MyBase.New
+    End Sub
+
+    Public Overridable Function CreateReport() As ReportDocument Implements ICachedReport.CreateReport
+        Dim document2 As New rptStockPalletByLoction
+        Dim document As ReportDocument = document2
+        ' A new report instance is built on every call and takes this component's Site, which is
+        ' Nothing when the component is not sited.
+        document2.Site = Me.Site
+        Return document
+    End Function
+
+    Public Overridable Function GetCustomizedCacheKey(ByVal request As RequestContext) As String Implements ICachedReport.GetCustomizedCacheKey
+        ' Every request gets Nothing here, so no request data feeds a custom cache key.
+        Return Nothing
+    End Function
+
+
+    ' Properties
+    Public Overridable Property CacheTimeOut As TimeSpan Implements ICachedReport.CacheTimeOut
+        Get
+            Return CachedReportConstants.DEFAULT_TIMEOUT
+        End Get
+        Set(ByVal value As TimeSpan)
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Always True; assignments are ignored, as with the timeout and logon properties.
+    ''' </summary>
+    Public Overridable Property IsCacheable As Boolean Implements ICachedReport.IsCacheable
+        Get
+            Return True
+        End Get
+        Set(ByVal value As Boolean)
+        End Set
+    End Property
+
+    Public Overridable Property ShareDBLogonInfo As Boolean Implements ICachedReport.ShareDBLogonInfo
+        Get
+            Return False
+        End Get
+        Set(ByVal value As Boolean)
+        End Set
+    End Property
+
+End Class
