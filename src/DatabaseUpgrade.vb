@@ -52,8 +52,8 @@ Public Class DatabaseUpgrade
         RaiseEvent UpgradeStatus(Me, New UpgradeStatusEventArgs("Loading database schema...", String.Empty, 0, 0, 0, 0))
 
         ' Loaded once from this assembly's embedded resources and shared by every profile.
-        Dim dPcsSchema As Database = LoadSchema("PCSDatabase.xml")
-        Dim dSmsSchema As Database = LoadSchema("SMSDatabase.xml")
+        Dim dPcsSchema As Valtatia.DatabaseUpgrade.Database = LoadSchema("PCSDatabase.xml")
+        Dim dSmsSchema As Valtatia.DatabaseUpgrade.Database = LoadSchema("SMSDatabase.xml")
 
         Dim intProfileIndex As Integer
         For Each seProfile As SettingsEntry In lstProfiles
@@ -167,12 +167,12 @@ Public Class DatabaseUpgrade
 
     End Sub
 
-    Private Function ApplySchema(scConnection As SqlConnection, stTransaction As SqlTransaction, dSchema As Database, blnRecordSql As Boolean, strStatus1 As String, strProfileName As String, strDatabaseName As String, intProfileIndex As Integer, intProfileCount As Integer) As Integer
+    Private Function ApplySchema(scConnection As SqlConnection, stTransaction As SqlTransaction, dSchema As Valtatia.DatabaseUpgrade.Database, blnRecordSql As Boolean, strStatus1 As String, strProfileName As String, strDatabaseName As String, intProfileIndex As Integer, intProfileCount As Integer) As Integer
         ' Only add and adjust options are set here, so the generated script doesn't drop existing
         ' tables or columns.
         Dim sUpgradeOptions As New UpgradeOptions() With {.ColumnsAddNew = True, .ColumnsSetDefaultValue = True, .ColumnsSetIdentity = True, .ForeignKeysAddNew = True, .ForeignKeysAdjustExisting = True,
                                                           .IndexesAddNew = True, .IndexesAdjustExisting = True, .PrimaryKeysAddNew = True, .TablesAddNew = True}
-        Dim dOldSchema As Database
+        Dim dOldSchema As Valtatia.DatabaseUpgrade.Database
         Dim lstUpgradeScript As List(Of String)
         Dim lstWarnings As List(Of String)
 
@@ -288,7 +288,7 @@ Public Class DatabaseUpgrade
     ''' <summary>
     ''' The resource name must match the manifest resource name exactly.
     ''' </summary>
-    Private Shared Function LoadSchema(strResource As String) As Database
+    Private Shared Function LoadSchema(strResource As String) As Valtatia.DatabaseUpgrade.Database
         Using sSchemaSteam As IO.Stream = Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(strResource)
             Return Schema.LoadSchema(sSchemaSteam)
         End Using

@@ -167,6 +167,7 @@ Public Class PluginScheduledTask
 				pspProvider.GetService(Of IPluginLoggerService)().LogError($"Task {runTask.GetType().Name} exceeded {minuteTimeout} minute timeout")
 				Exit Function
 			End If
+			Await runTask
 
 		ElseIf TypeOf objTask Is IScheduledTask Then
 

@@ -25,7 +25,7 @@ Partial Class frmDebug
         Me.butRun = New System.Windows.Forms.Button()
         Me.Label1 = New System.Windows.Forms.Label()
         Me.dtpDate = New System.Windows.Forms.DateTimePicker()
-        Me.sllLog = New Existco.Logging.ScreenLogListener()
+        Me.sllLog = New Valtatia.Logging.ScreenLogListener()
         Me.scContainer = New System.Windows.Forms.SplitContainer()
         Me.lbTasks = New ScheduledTaskListBox()
         Me.ssStatus = New System.Windows.Forms.StatusStrip()
@@ -263,7 +263,7 @@ Partial Class frmDebug
     Friend WithEvents butRun As System.Windows.Forms.Button
     Friend WithEvents Label1 As System.Windows.Forms.Label
     Friend WithEvents dtpDate As System.Windows.Forms.DateTimePicker
-    Friend WithEvents sllLog As Existco.Logging.ScreenLogListener
+    Friend WithEvents sllLog As Valtatia.Logging.ScreenLogListener
     Friend WithEvents scContainer As System.Windows.Forms.SplitContainer
     Friend WithEvents ssStatus As System.Windows.Forms.StatusStrip
     Friend WithEvents tsslStatus As System.Windows.Forms.ToolStripStatusLabel

@@ -1,5 +1,5 @@
 Imports System.ComponentModel
-Imports Existco.Logging
+Imports Valtatia.Logging
 Imports Existco.PlantControlSystem.DataContracts
 Imports Existco.Plugins.GeneralTasks
 
@@ -36,7 +36,7 @@ Public Class frmDebug
     End Sub
 
     Private Sub mnuTestTestPlugins_Click(sender As Object, e As EventArgs) Handles mnuTestTestPlugins.Click
-        Using tpForm As New frmTestPlugins
+        Using tpForm As New My.frmTestPlugins
             tpForm.Profile = m_spCurrentProfile
             tpForm.ShowDialog(Me)
         End Using
@@ -167,7 +167,7 @@ Public Class frmDebug
     End Sub
 
     Private Sub LoadPlugins()
-        Dim lstErrors = Existco.Plugins.Plugins.LoadPlugins()
+        Dim lstErrors = PcsServicePlugins.Plugins.LoadPlugins()
         If lstErrors.Count > 0 Then
             MessageBox.Show(Me, String.Format("Some errors wre enountered loading plugins.{0}{1}{2}", vbNewLine, vbNewLine, String.Join(vbNewLine, lstErrors)), "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End If

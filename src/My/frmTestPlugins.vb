@@ -4,6 +4,8 @@ Imports PlantControlSystem.Service.DataContracts
 
 Namespace My
     Public Class frmTestPlugins
+        Public Property Profile As ServiceProfile
+
         Private Sub frmPlugins_Load(sender As Object, e As EventArgs) Handles Me.Load
             LoadPlugins()
         End Sub
