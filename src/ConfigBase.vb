@@ -47,19 +47,10 @@ Public MustInherit Class ConfigBase
 	''' Writes every entry: update the row, else insert it.
 	''' </summary>
 	Public Sub Save(strConnectionString As String)
-		Using scConnection As New SqlConnection(strConnectionString)
-			scConnection.Open()
-			For Each piProperty In GetConfigProperties(Me.GetType())
-				Dim strKey As String = piProperty.GetCustomAttribute(Of ConfigEntryAttribute)().ConfigName
-				Dim strValue As String = Convert.ToString(piProperty.GetValue(Me), CultureInfo.InvariantCulture)
-
-				If Database.ExecuteNonQuery(scConnection, "UPDATE [Config] SET [fldConfigValue] = @Value WHERE [fldConfigKey] = @Key",
-											Database.Param("@Key", SqlDbType.NVarChar, strKey), Database.Param("@Value", SqlDbType.NVarChar, strValue)) = 0 Then
-					Database.ExecuteNonQuery(scConnection, "INSERT INTO [Config] ([fldConfigKey], [fldConfigValue]) VALUES (@Key, @Value)",
-											 Database.Param("@Key", SqlDbType.NVarChar, strKey), Database.Param("@Value", SqlDbType.NVarChar, strValue))
-				End If
-			Next
-		End Using
+		For Each piProperty In GetConfigProperties(Me.GetType())
+			PluginConfigService.SaveConfig(strConnectionString, piProperty.GetCustomAttribute(Of ConfigEntryAttribute)().ConfigName,
+										   Convert.ToString(piProperty.GetValue(Me), CultureInfo.InvariantCulture))
+		Next
 	End Sub
 
 	Private Shared Function GetConfigProperties(tType As Type) As IEnumerable(Of PropertyInfo)

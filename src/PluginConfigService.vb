@@ -192,7 +192,7 @@ Public Class PluginConfigService
     End Function
 
     ' Update config value in table
-    Private Shared Sub SaveConfig(connStr As String, configKey As String, value As String)
+    Friend Shared Sub SaveConfig(connStr As String, configKey As String, value As String)
         Using conn As New SqlConnection(connStr)
             conn.Open()
 

@@ -10,13 +10,9 @@ Public Class DatabaseUpgradeTests
         m_sfServer = sfServer
     End Sub
 
-    Private Function NewProfile(strName As String) As SettingsEntry
-        Return New SettingsEntry With {.Name = strName, .SQLConnectionPCS = m_sfServer.NewDatabase("pcs-database"), .SQLConnectionSMS = m_sfServer.NewDatabase("sms-database")}
-    End Function
-
     <Fact>
     Public Sub UpgradeBringsEveryProfileToTheProgramVersion()
-        Dim lstProfiles As New List(Of SettingsEntry) From {NewProfile("One"), NewProfile("Two")}
+        Dim lstProfiles As New List(Of SettingsEntry) From {m_sfServer.NewProfile("One"), m_sfServer.NewProfile("Two")}
 
         Call New DatabaseUpgrade().UpgradeDatabases(lstProfiles)
 
@@ -30,7 +26,7 @@ Public Class DatabaseUpgradeTests
 
     <Fact>
     Public Sub SecondUpgradeOfAnUpgradedSchemaGeneratesNoStatements()
-        Dim seProfile As SettingsEntry = NewProfile("Again")
+        Dim seProfile As SettingsEntry = m_sfServer.NewProfile("Again")
         Call New DatabaseUpgrade().UpgradeDatabases(New List(Of SettingsEntry) From {seProfile})
         ' An older stored version makes the second run compare the schemas again.
         SqlServerFixture.Scalar(seProfile.SQLConnectionPCS, "UPDATE [Config] SET [fldConfigValue] = '1.0' WHERE [fldConfigKey] = 'PCSServiceVersion'")
@@ -47,7 +43,7 @@ Public Class DatabaseUpgradeTests
 
     <Fact>
     Public Sub FailingStatementRollsBackThatDatabase()
-        Dim seProfile As SettingsEntry = NewProfile("Broken")
+        Dim seProfile As SettingsEntry = m_sfServer.NewProfile("Broken")
         ' Two rows with one id stop the primary key the upgrade adds to this table.
         SqlServerFixture.Scalar(seProfile.SQLConnectionPCS, "CREATE TABLE [ServiceTasksType] ([fldServiceTasksTypeID] int NOT NULL, [fldServiceTasksTypeDescription] nvarchar(255) NOT NULL, [fldServiceTasksTypeActive] bit NOT NULL); INSERT INTO [ServiceTasksType] VALUES (1, N'a', 1); INSERT INTO [ServiceTasksType] VALUES (1, N'b', 1)")
 

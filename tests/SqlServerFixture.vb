@@ -51,6 +51,13 @@ Public Class SqlServerFixture
         Return strConnection
     End Function
 
+    ''' <summary>
+    ''' A profile whose PCS and SMS databases are new ones made by the scripts.
+    ''' </summary>
+    Public Function NewProfile(strName As String) As SettingsEntry
+        Return New SettingsEntry With {.Name = strName, .SQLConnectionPCS = NewDatabase("pcs-database"), .SQLConnectionSMS = NewDatabase("sms-database")}
+    End Function
+
     Public Shared Function Scalar(strConnection As String, strSql As String) As Object
         Using scConnection As New SqlConnection(strConnection)
             scConnection.Open()

@@ -17,7 +17,7 @@ Public Class TaskServiceTests
     ''' with the plugins installed.
     ''' </summary>
     Private Function NewProfile(strName As String) As SettingsEntry
-        Dim seEntry As New SettingsEntry With {.Name = strName, .SQLConnectionPCS = m_ssf.NewDatabase("pcs-database"), .SQLConnectionSMS = m_ssf.NewDatabase("sms-database")}
+        Dim seEntry As SettingsEntry = m_ssf.NewProfile(strName)
         Settings.Profiles.Add(seEntry)
         Dim duUpgrade As New DatabaseUpgrade()
         duUpgrade.UpgradeDatabases(New List(Of SettingsEntry) From {seEntry})
