@@ -75,7 +75,7 @@ Public Class frmConfigEmail
         UpdateTokenInfoDisplay()
     End Sub
 
-    Private Sub Controls_Changed(sender As Object, e As EventArgs) Handles txtEmailServer.TextChanged, cmbEmailEncryption.SelectedIndexChanged, txtEmailUsername.TextChanged
+    Private Sub Controls_Changed(sender As Object, e As EventArgs) Handles txtEmailServer.TextChanged, cmbEmailEncryption.SelectedIndexChanged, txtEmailUsername.TextChanged, txtEmailSender.TextChanged
         ValidateForm()
         UpdateTokenInfoDisplay()
     End Sub
