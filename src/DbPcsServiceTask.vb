@@ -213,8 +213,10 @@ Public Class DbPcsServiceTask
         m_strServiceTasksParameters = CType(If(drReader.IsDBNull(drReader.GetOrdinal("fldServiceTasksParameters")), Nothing, drReader("fldServiceTasksParameters")), String)
         m_strServiceTasksTypeDescription = CType(drReader("fldServiceTasksTypeDescription"), String)
         ' Parsing goes through the public setters, so it raises PropertyChanged and may clear the
-        ' text just read, leaving it to be rebuilt from the parts.
+        ' text just read, leaving it to be rebuilt from the parts. The task stays clean, so an
+        ' unchanged Save makes no database call.
         ParseServiceTasksDays(m_strServiceTasksDays)
+        m_blnIsDirty = False
     End Sub
 
     ''' <summary>

@@ -114,10 +114,13 @@ Public NotInheritable Class EmailProcessor
             ElseIf delimiterChars.Contains(c) AndAlso Not insideQuotes Then
                 Dim trimmedAddress As String = currentAddress.ToString.Trim()
 
-                Dim validEmail As MailAddress = GetEmailIfValid(trimmedAddress)
-                If validEmail Is Nothing Then Return Nothing
+                ' An empty entry, as between two delimiters, is skipped like a trailing one.
+                If Not String.IsNullOrEmpty(trimmedAddress) Then
+                    Dim validEmail As MailAddress = GetEmailIfValid(trimmedAddress)
+                    If validEmail Is Nothing Then Return Nothing
 
-                emailAddresses.Add(validEmail)
+                    emailAddresses.Add(validEmail)
+                End If
                 currentAddress.Clear()
 
 

@@ -22,8 +22,8 @@ Public Class PluginBarTenderService
     Dim strCommLineParams = "/F=" + QuoteArgument(strFileName) + " /P /S /MAX /C=" + CStr(intQty) + " /?" + strPromptName + "=" + QuoteArgument(strPromptValue)
     Dim psiCurrent As New ProcessStartInfo(m_strBarTenderPath, strCommLineParams)
     psiCurrent.WindowStyle = ProcessWindowStyle.Minimized
-    ' Starts one process per call and does not wait for it.
-    Process.Start(psiCurrent)
+    ' Starts one process per call and does not wait for it; only the handle is released.
+    Process.Start(psiCurrent)?.Dispose()
   End Sub
 
   ''' <summary>

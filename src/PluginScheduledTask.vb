@@ -164,7 +164,7 @@ Public Class PluginScheduledTask
 			' returns, and only the overrun is logged.
 			Dim result As Task = Await Task.WhenAny(runTask, delay)
 			If result Is delay Then
-				pspProvider.GetService(Of IPluginLoggerService)().LogError($"Task {runTask.GetType().Name} exceeded {minuteTimeout} minute timeout")
+				pspProvider.GetService(Of IPluginLoggerService)().LogError($"Task {Me.Type.Name} exceeded {minuteTimeout} minute timeout")
 				Exit Function
 			End If
 			Await runTask

@@ -38,8 +38,8 @@ Public Class SingleAppDetector
             ' sanitize the Guid
             strGuid = SanitizeName(strGuid)
             Try
-                ' create mutex
-                m_mMutex = New Mutex(True, String.Format("Global\{0}", strGuid))
+                ' create mutex, taken only by the WaitOne below
+                m_mMutex = New Mutex(False, String.Format("Global\{0}", strGuid))
             Catch
                 Return False
             End Try

@@ -100,10 +100,10 @@ Public Class frmDebug
             tsslStatus.Text = "Running task """ & stTask.ServiceTasksID & " - " & stTask.ServiceTasksDescription & """..."
             ' The action runs on the worker thread through DoWork. It blocks until the async task
             ' ends, so RunWorkerCompleted fires only after the task is done and its exceptions
-            ' reach e.Error.
+            ' reach e.Error. The date is read here, on the UI thread.
+            Dim tpParams As New TaskParams(stTask, dtpDate.Value)
             m_bwTaskRunner.RunWorkerAsync(New Action(
                 Sub()
-                    Dim tpParams As New TaskParams(stTask, dtpDate.Value)
                     tpParams.Task.ExecuteTaskAsync(tpParams.Now).ConfigureAwait(False).GetAwaiter.GetResult()
                 End Sub))
         End If

@@ -82,11 +82,15 @@ Public Class frmServiceConfig
             If Not tt Is Nothing Then
                 ' m_seCurrentProfile is set whenever this grid has rows, because with no profile
                 ' LoadTaskTypes binds an empty list.
-                Using cn As New SqlConnection(m_seCurrentProfile.SQLConnectionPCS)
-                    cn.Open()
-                    tt.Save(cn)
-                    cn.Close()
-                End Using
+                Try
+                    Using cn As New SqlConnection(m_seCurrentProfile.SQLConnectionPCS)
+                        cn.Open()
+                        tt.Save(cn)
+                        cn.Close()
+                    End Using
+                Catch ex As Exception
+                    ShowError("There was an error saving the selected task type.", ex)
+                End Try
             End If
         End If
     End Sub
@@ -97,12 +101,13 @@ Public Class frmServiceConfig
                 Using frmServiceTask As New frmServiceTaskEditor
                     frmServiceTask.Profile = m_seCurrentProfile
                     If frmServiceTask.ShowDialog(Me) = DialogResult.OK Then
-                        m_blTaskSchedules.Add(frmServiceTask.PcsServiceTask)
                         Using cn As New SqlConnection(m_seCurrentProfile.SQLConnectionPCS)
                             cn.Open()
                             frmServiceTask.PcsServiceTask.Save(cn)
                             cn.Close()
                         End Using
+                        ' Listed only once it is stored.
+                        m_blTaskSchedules.Add(frmServiceTask.PcsServiceTask)
                     End If
                 End Using
             End If

@@ -44,6 +44,7 @@ Public Class frmServiceTaskEditor
 
     Private Sub cmbServiceTasksTypeID_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles cmbServiceTasksTypeID.SelectedIndexChanged
         PopulateParameters()
+        ValidateForm()
     End Sub
 
     Private Sub cmbScheduleType_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles cmbScheduleType.SelectedIndexChanged
@@ -176,14 +177,17 @@ Public Class frmServiceTaskEditor
 
     Private Sub ValidateForm()
         Select Case CType(cmbScheduleType.SelectedIndex, ScheduleTypeEnum)
-            ' A SelectedIndex of -1 matches no case and leaves butOk as it was.
+            ' A SelectedIndex of -1 matches no case and leaves butOk as it was. OK also needs a
+            ' task type, which SaveData reads.
             Case ScheduleTypeEnum.Timed, ScheduleTypeEnum.AutoPicking
                 butOk.Enabled = txtServiceTasksDescription.Text.Length > 0 AndAlso _
+                                cmbServiceTasksTypeID.SelectedItem IsNot Nothing AndAlso _
                                 cmbScheduleType.SelectedIndex >= 0 AndAlso _
                                 nudScheduleTimeMinutes.Value > 0
 
             Case ScheduleTypeEnum.Daily, ScheduleTypeEnum.Weekly, ScheduleTypeEnum.Monthly
                 butOk.Enabled = txtServiceTasksDescription.Text.Length > 0 AndAlso _
+                                cmbServiceTasksTypeID.SelectedItem IsNot Nothing AndAlso _
                                 cmbScheduleType.SelectedIndex >= 0
 
         End Select
@@ -243,7 +247,7 @@ Public Class frmServiceTaskEditor
             For Each cp As CustomPropertyGrid.CustomProperty In m_lstTaskParameters
                 ' An empty list, like a Nothing value, removes the name from the string instead of
                 ' writing an empty entry.
-                If cp.Value IsNot Nothing AndAlso cp.Type.IsGenericType AndAlso cp.Type.GetGenericTypeDefinition = GetType(List(Of )) AndAlso cp.Value.Count = 0 AndAlso objParams.ContainsKey(cp.Name) Then
+                If cp.Value IsNot Nothing AndAlso cp.Type.IsGenericType AndAlso cp.Type.GetGenericTypeDefinition = GetType(List(Of )) AndAlso cp.Value.Count = 0 Then
                     objParams.Remove(cp.Name)
                 ElseIf cp.Value IsNot Nothing Then
                     objParams(cp.Name) = ValueSerialization.SerializeValue(cp.Type, cp.Value)

@@ -208,9 +208,10 @@ Partial Public Module modMainProcedures
 
         sSQL = "SELECT [OrderID] "
         sSQL &= "FROM [Orders] "
-        ' The cutoff is cut to midnight and sent to the HQ as a literal string in yyyy/MM/dd
-        ' HH:mm:ss form.
-        sSQL &= "WHERE [OrderCheckoutDate] >=  '" & dtNow.AddDays(-7 - Config.RemoteOrdersCheckoutAddDays).Date.ToString("yyyy/MM/dd HH:mm:ss") & "' "
+        ' The cutoff is cut to midnight and sent to the HQ as a literal string in yyyyMMdd
+        ' HH:mm:ss form, which the server reads the same whatever its date format and this
+        ' machine's culture.
+        sSQL &= "WHERE [OrderCheckoutDate] >=  '" & dtNow.AddDays(-7 - Config.RemoteOrdersCheckoutAddDays).Date.ToString("yyyyMMdd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "' "
         ' When blnIgnorePackaged is True, unpackaged orders are returned too.
         If blnIgnorePackaged = False Then
             sSQL &= "AND [OrderPackaged] = 1 "

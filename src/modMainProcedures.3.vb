@@ -98,6 +98,9 @@ Partial Public Module modMainProcedures
             If IO.File.Exists(strReportNameFullPath & ".pdf") Then
                 IO.File.Delete(strReportNameFullPath & ".pdf")
             End If
+            ' The report's engine job and temporary files are released.
+            rptDoc.Close()
+            rptDoc.Dispose()
 
         Catch ex As CascadedException
             ' A CascadedException is rethrown as is, so it is not wrapped a second time.
@@ -192,6 +195,9 @@ Partial Public Module modMainProcedures
             If IO.File.Exists(strReportNameFullPath & ".pdf") Then
                 IO.File.Delete(strReportNameFullPath & ".pdf")
             End If
+            ' The report's engine job and temporary files are released.
+            rptDoc.Close()
+            rptDoc.Dispose()
 
         Catch ex As CascadedException
             Throw
@@ -333,6 +339,9 @@ Partial Public Module modMainProcedures
                     If IO.File.Exists(strReportNameFullPath & ".pdf") Then
                         IO.File.Delete(strReportNameFullPath & ".pdf")
                     End If
+                    ' The report's engine job and temporary files are released.
+                    rptSalesSummary.Close()
+                    rptSalesSummary.Dispose()
                 Next
             End Using
 

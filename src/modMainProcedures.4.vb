@@ -228,6 +228,9 @@ Partial Public Module modMainProcedures
                 ' exporting.
                 File.Delete(strFileName & ".pdf")
             End If
+            ' The report's engine job and temporary files are released.
+            DailyReport.Close()
+            DailyReport.Dispose()
 
         Catch ex As CascadedException
             ' Already wrapped further down, so it is rethrown unchanged rather than nested a
@@ -308,7 +311,8 @@ Partial Public Module modMainProcedures
 
                     ' Add Parameters
                     sqlCommand.Parameters.Add(New SqlParameter("@dteStartDate", SqlDbType.DateTime)).Value = dteStartDate
-                    sqlCommand.Parameters.Add(New SqlParameter("@dteEndDate", SqlDbType.DateTime)).Value = dteEndDate
+                    ' DateTime2 keeps the end's last tick; as DateTime it would round up to the next midnight.
+                    sqlCommand.Parameters.Add(New SqlParameter("@dteEndDate", SqlDbType.DateTime2)).Value = dteEndDate
 
                     Using sqlAdaptor As New SqlDataAdapter(sqlCommand)
                         sqlAdaptor.Fill(objReportData)
@@ -432,6 +436,9 @@ Partial Public Module modMainProcedures
             If File.Exists(strFileName & ".pdf") Then
                 File.Delete(strFileName & ".pdf")
             End If
+            ' The report's engine job and temporary files are released.
+            DailyReport.Close()
+            DailyReport.Dispose()
 
         Catch ex As CascadedException
             Throw
@@ -511,7 +518,8 @@ Partial Public Module modMainProcedures
 
                     ' Add Parameters
                     sqlCommand.Parameters.Add(New SqlParameter("@dteStartDate", SqlDbType.DateTime)).Value = dteStartDate
-                    sqlCommand.Parameters.Add(New SqlParameter("@dteEndDate", SqlDbType.DateTime)).Value = dteEndDate
+                    ' DateTime2 keeps the end's last tick; as DateTime it would round up to the next midnight.
+                    sqlCommand.Parameters.Add(New SqlParameter("@dteEndDate", SqlDbType.DateTime2)).Value = dteEndDate
 
                     Using sqlAdaptor As New SqlDataAdapter(sqlCommand)
                         sqlAdaptor.Fill(objReportData)
@@ -634,6 +642,9 @@ Partial Public Module modMainProcedures
             If File.Exists(strFileName & ".pdf") Then
                 File.Delete(strFileName & ".pdf")
             End If
+            ' The report's engine job and temporary files are released.
+            DailyReport.Close()
+            DailyReport.Dispose()
 
         Catch ex As CascadedException
             Throw

@@ -52,8 +52,8 @@ Partial Public Module modMainProcedures
         End Sub
 
         Public Sub AddStock(decCount As Decimal, decWeight As Decimal)
-            IncreseLevelCount = decCount
-            IncreaseLevelWeight = decWeight
+            IncreseLevelCount += decCount
+            IncreaseLevelWeight += decWeight
         End Sub
 
         ''' <summary>

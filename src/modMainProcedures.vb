@@ -25,15 +25,15 @@ Partial Public Module modMainProcedures
                         Log.LogDebug("Processing species: " & rowSpecie("fldSpecieDescription"))
 
                         Dim dtDateStart, dtDateEnd As DateTime
-                        ' The window is the two hours up to dtDate; BETWEEN includes both ends, so
-                        ' a sale stamped exactly on a boundary is counted in both windows when
-                        ' runs are two hours apart.
+                        ' The window is the two hours up to dtDate, start included and end left
+                        ' out, so a sale stamped exactly on a boundary is counted in one window
+                        ' when runs are two hours apart.
                         dtDateStart = DateAdd(DateInterval.Hour, -2, dtDate)
                         dtDateEnd = dtDate
 
-                        ' Grouping also by description means one EAN sold under two descriptions
-                        ' becomes two order lines.
-                        Using ds As DataSet = Database.ExecuteDataSetPCS("SELECT dbo.SALESPRODUCTS.fldSaleProductCode AS EAN, SUM(dbo.SALESPRODUCTS.fldSaleProductQuantity) AS QTY FROM dbo.SALES INNER JOIN dbo.SALESPRODUCTS ON dbo.SALES.fldSaleID = dbo.SALESPRODUCTS.fldSaleID INNER JOIN dbo.PRODUCT ON dbo.SalesProducts.fldSaleProductCode = dbo.PRODUCT.fldProductEANBarcode WHERE (dbo.SALES.fldSaleDateTime BETWEEN @DateStart AND @DateEnd) AND (dbo.PRODUCT.fldSpecieCode = @fldSpecieCode) AND ISNULL(dbo.PRODUCT.[fldProductHideReplenishment], 0) = 0 GROUP BY dbo.SalesProducts.fldSaleProductCode, dbo.SalesProducts.fldSaleProductDescription",
+                        ' Grouping by the code alone gives one order line per EAN, whatever
+                        ' descriptions it was sold under.
+                        Using ds As DataSet = Database.ExecuteDataSetPCS("SELECT dbo.SALESPRODUCTS.fldSaleProductCode AS EAN, SUM(dbo.SALESPRODUCTS.fldSaleProductQuantity) AS QTY FROM dbo.SALES INNER JOIN dbo.SALESPRODUCTS ON dbo.SALES.fldSaleID = dbo.SALESPRODUCTS.fldSaleID INNER JOIN dbo.PRODUCT ON dbo.SalesProducts.fldSaleProductCode = dbo.PRODUCT.fldProductEANBarcode WHERE (dbo.SALES.fldSaleDateTime >= @DateStart AND dbo.SALES.fldSaleDateTime < @DateEnd) AND (dbo.PRODUCT.fldSpecieCode = @fldSpecieCode) AND ISNULL(dbo.PRODUCT.[fldProductHideReplenishment], 0) = 0 GROUP BY dbo.SalesProducts.fldSaleProductCode",
                                                             Database.Param("@DateStart", SqlDbType.DateTime, dtDateStart),
                                                             Database.Param("@DateEnd", SqlDbType.DateTime, dtDateEnd),
                                                             Database.Param("@fldSpecieCode", SqlDbType.Int, rowSpecie("fldSpecieCode")))
@@ -115,6 +115,8 @@ Partial Public Module modMainProcedures
                                         For xCol = 0 To ds.Tables(0).Columns.Count - 1
                                             row(xCol) = ds.Tables(0).Rows(xRow).Item(xCol)
                                         Next
+                                        ' Only a day listed in Days1 or Days2 orders anything.
+                                        row("QTY") = 0
                                         'add products based on first set of days
                                         If InStr(1, ds.Tables(0).Rows(xRow).Item("Days1"), intDayOfWeek.ToString) > 0 Then
                                             'is current level less than min and produce more than min?
@@ -124,11 +126,10 @@ Partial Public Module modMainProcedures
                                                 ' row.
                                                 If ds.Tables(0).Rows(xRow).Item("Min") >= ds.Tables(0).Rows(xRow).Item("Current") Then
                                                     If ConvertNullToZero(ds.Tables(0).Rows(xRow).Item("PackSize")) > 0 Then
-                                                        ' Rounds up to whole packs and always adds one more
-                                                        ' pack: QTY 10 with pack 6 gives Fix(1.67) = 1, (1 +
-                                                        ' 1) * 6 = 12, while an exact QTY 12 gives (2 + 1) *
-                                                        ' 6 = 18.
-                                                        row("QTY") = (Fix(ds.Tables(0).Rows(xRow).Item("QTY") / ds.Tables(0).Rows(xRow).Item("PackSize")) + 1) * ds.Tables(0).Rows(xRow).Item("PackSize")
+                                                        ' Rounds up to whole packs: QTY 10 with pack 6 gives
+                                                        ' Ceiling(1.67) = 2, 2 * 6 = 12, and an exact QTY 12
+                                                        ' stays 12.
+                                                        row("QTY") = Math.Ceiling(ds.Tables(0).Rows(xRow).Item("QTY") / ds.Tables(0).Rows(xRow).Item("PackSize")) * ds.Tables(0).Rows(xRow).Item("PackSize")
                                                     Else
                                                         row("QTY") = ds.Tables(0).Rows(xRow).Item("QTY")
                                                     End If
@@ -137,7 +138,7 @@ Partial Public Module modMainProcedures
                                                 End If
                                             Else
                                                 If ConvertNullToZero(ds.Tables(0).Rows(xRow).Item("PackSize")) > 0 Then
-                                                    row("QTY") = (Fix(ds.Tables(0).Rows(xRow).Item("QTY") / ds.Tables(0).Rows(xRow).Item("PackSize")) + 1) * ds.Tables(0).Rows(xRow).Item("PackSize")
+                                                    row("QTY") = Math.Ceiling(ds.Tables(0).Rows(xRow).Item("QTY") / ds.Tables(0).Rows(xRow).Item("PackSize")) * ds.Tables(0).Rows(xRow).Item("PackSize")
                                                 Else
                                                     row("QTY") = ds.Tables(0).Rows(xRow).Item("QTY")
                                                 End If
@@ -151,7 +152,7 @@ Partial Public Module modMainProcedures
                                             If Config.DefaultAutoReplenishmentUseMin Then
                                                 If ds.Tables(0).Rows(xRow).Item("Min2") >= ds.Tables(0).Rows(xRow).Item("Current") Then
                                                     If ConvertNullToZero(ds.Tables(0).Rows(xRow).Item("PackSize")) > 0 Then
-                                                        row("QTY") = (Fix(ds.Tables(0).Rows(xRow).Item("QTY2") / ds.Tables(0).Rows(xRow).Item("PackSize")) + 1) * ds.Tables(0).Rows(xRow).Item("PackSize")
+                                                        row("QTY") = Math.Ceiling(ds.Tables(0).Rows(xRow).Item("QTY2") / ds.Tables(0).Rows(xRow).Item("PackSize")) * ds.Tables(0).Rows(xRow).Item("PackSize")
                                                     Else
                                                         row("QTY") = ds.Tables(0).Rows(xRow).Item("QTY2")
                                                     End If
@@ -160,7 +161,7 @@ Partial Public Module modMainProcedures
                                                 End If
                                             Else
                                                 If ConvertNullToZero(ds.Tables(0).Rows(xRow).Item("PackSize")) > 0 Then
-                                                    row("QTY") = (Fix(ds.Tables(0).Rows(xRow).Item("QTY2") / ds.Tables(0).Rows(xRow).Item("PackSize")) + 1) * ds.Tables(0).Rows(xRow).Item("PackSize")
+                                                    row("QTY") = Math.Ceiling(ds.Tables(0).Rows(xRow).Item("QTY2") / ds.Tables(0).Rows(xRow).Item("PackSize")) * ds.Tables(0).Rows(xRow).Item("PackSize")
                                                 Else
                                                     row("QTY") = ds.Tables(0).Rows(xRow).Item("QTY2")
                                                 End If
@@ -233,13 +234,14 @@ Partial Public Module modMainProcedures
                                                 For xCol = 0 To ds.Tables(0).Columns.Count - 1
                                                     row(xCol) = ds.Tables(0).Rows(xRow).Item(xCol)
                                                 Next
+                                                row("QTY") = 0
                                                 'add products based on first set of days
                                                 If InStr(1, ds.Tables(0).Rows(xRow).Item("Days1"), intDayOfWeek.ToString) > 0 Then
                                                     'is current level less than min and produce more than min?
                                                     If Config.DefaultAutoReplenishmentUseMin Then
-                                                        If ds.Tables(0).Rows(xRow).Item("Produce") >= ds.Tables(0).Rows(xRow).Item("QTY") Then
+                                                        If ds.Tables(0).Rows(xRow).Item("QTY") >= ds.Tables(0).Rows(xRow).Item("Produce") Then
                                                             If ConvertNullToZero(ds.Tables(0).Rows(xRow).Item("PackSize")) > 0 Then
-                                                                row("QTY") = (Fix(ds.Tables(0).Rows(xRow).Item("QTY") / ds.Tables(0).Rows(xRow).Item("PackSize")) + 1) * ds.Tables(0).Rows(xRow).Item("PackSize")
+                                                                row("QTY") = Math.Ceiling(ds.Tables(0).Rows(xRow).Item("QTY") / ds.Tables(0).Rows(xRow).Item("PackSize")) * ds.Tables(0).Rows(xRow).Item("PackSize")
                                                             Else
                                                                 row("QTY") = ds.Tables(0).Rows(xRow).Item("QTY")
                                                             End If
@@ -248,7 +250,7 @@ Partial Public Module modMainProcedures
                                                         End If
                                                     Else
                                                         If ConvertNullToZero(ds.Tables(0).Rows(xRow).Item("PackSize")) > 0 Then
-                                                            row("QTY") = (Fix(ds.Tables(0).Rows(xRow).Item("QTY") / ds.Tables(0).Rows(xRow).Item("PackSize")) + 1) * ds.Tables(0).Rows(xRow).Item("PackSize")
+                                                            row("QTY") = Math.Ceiling(ds.Tables(0).Rows(xRow).Item("QTY") / ds.Tables(0).Rows(xRow).Item("PackSize")) * ds.Tables(0).Rows(xRow).Item("PackSize")
                                                         Else
                                                             row("QTY") = ds.Tables(0).Rows(xRow).Item("QTY")
                                                         End If
@@ -257,9 +259,9 @@ Partial Public Module modMainProcedures
                                                 If InStr(1, ds.Tables(0).Rows(xRow).Item("Days2"), intDayOfWeek.ToString) > 0 Then
                                                     'is current level less than min and produce more than min?
                                                     If Config.DefaultAutoReplenishmentUseMin Then
-                                                        If ds.Tables(0).Rows(xRow).Item("Produce2") >= ds.Tables(0).Rows(xRow).Item("QTY") Then
+                                                        If ds.Tables(0).Rows(xRow).Item("QTY2") >= ds.Tables(0).Rows(xRow).Item("Produce2") Then
                                                             If ConvertNullToZero(ds.Tables(0).Rows(xRow).Item("PackSize")) > 0 Then
-                                                                row("QTY") = (Fix(ds.Tables(0).Rows(xRow).Item("QTY2") / ds.Tables(0).Rows(xRow).Item("PackSize")) + 1) * ds.Tables(0).Rows(xRow).Item("PackSize")
+                                                                row("QTY") = Math.Ceiling(ds.Tables(0).Rows(xRow).Item("QTY2") / ds.Tables(0).Rows(xRow).Item("PackSize")) * ds.Tables(0).Rows(xRow).Item("PackSize")
                                                             Else
                                                                 row("QTY") = ds.Tables(0).Rows(xRow).Item("QTY2")
                                                             End If
@@ -268,7 +270,7 @@ Partial Public Module modMainProcedures
                                                         End If
                                                     Else
                                                         If ConvertNullToZero(ds.Tables(0).Rows(xRow).Item("PackSize")) > 0 Then
-                                                            row("QTY") = (Fix(ds.Tables(0).Rows(xRow).Item("QTY2") / ds.Tables(0).Rows(xRow).Item("PackSize")) + 1) * ds.Tables(0).Rows(xRow).Item("PackSize")
+                                                            row("QTY") = Math.Ceiling(ds.Tables(0).Rows(xRow).Item("QTY2") / ds.Tables(0).Rows(xRow).Item("PackSize")) * ds.Tables(0).Rows(xRow).Item("PackSize")
                                                         Else
                                                             row("QTY") = ds.Tables(0).Rows(xRow).Item("QTY2")
                                                         End If

@@ -85,6 +85,29 @@ Public Class TaskServiceTests
     End Sub
 
     <Fact>
+    Public Sub ScheduleEntryNeedsATypeAndAnUnchangedEntryIsNotWrittenBack()
+        ' Before the plugins' task types are installed the editor offers none, so OK stays off.
+        Dim seBare As SettingsEntry = m_ssf.NewProfile("Bare")
+        Call New DatabaseUpgrade().UpgradeDatabases(New List(Of SettingsEntry) From {seBare})
+        Using frmEditor As New frmServiceTaskEditor With {.Profile = seBare}
+            frmEditor.Show()
+            frmEditor.txtServiceTasksDescription.Text = "No type"
+            frmEditor.nudScheduleTimeMinutes.Value = 5
+            Assert.False(frmEditor.butOk.Enabled)
+        End Using
+
+        Dim seEntry = NewProfile("Unchanged")
+        Dim lngID = AddTask(seEntry, "Stamp Config", "D|08:00:00|21", Nothing)
+        Using scConnection As New SqlConnection(seEntry.SQLConnectionPCS)
+            scConnection.Open()
+            Dim dptTask = DbPcsServiceTask.Load(scConnection).Single()
+            SqlServerFixture.Scalar(seEntry.SQLConnectionPCS, $"UPDATE [ServiceTasks] SET [fldServiceTasksDescription] = 'Renamed' WHERE [fldServiceTasksID] = {lngID}")
+            dptTask.Save(scConnection)
+        End Using
+        Assert.Equal("Renamed", SqlServerFixture.Scalar(seEntry.SQLConnectionPCS, $"SELECT [fldServiceTasksDescription] FROM [ServiceTasks] WHERE [fldServiceTasksID] = {lngID}"))
+    End Sub
+
+    <Fact>
     Public Sub PluginsAreInstalledOnceWithTheirUsage()
         Dim seEntry = NewProfile("Install")
         ServiceTask.InstallPlugins(seEntry.SQLConnectionPCS)
