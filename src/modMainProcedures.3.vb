@@ -14,6 +14,9 @@ Partial Public Module modMainProcedures
     ''' This method is called from WCF Service and used by winform client via WCF webservice.  Can be called from Non-UI thread by any number of clients simultaneously and so MUST BE reentrant, to minimize the chance of creating deadlocks.
     ''' </remarks>
     Public Sub SendRemoteSiteReplenishmentReport(ByVal dteStartDate As Date, ByVal dteEndDate As Date)
+        ' Declared ahead of the Try, so that the Finally can release it when the export or the
+        ' send throws.
+        Dim rptDoc As CrystalDecisions.CrystalReports.Engine.ReportDocument = Nothing
         Try
             System.Windows.Forms.Application.DoEvents()
 
@@ -58,7 +61,6 @@ Partial Public Module modMainProcedures
                 End If
             Next
 
-            Dim rptDoc As CrystalDecisions.CrystalReports.Engine.ReportDocument
             rptDoc = New rptSaleProducts3
             rptDoc.PrintOptions.PaperOrientation = CrystalDecisions.Shared.PaperOrientation.Portrait
             rptDoc.SetDataSource(dtSalesProductSummary)
@@ -98,9 +100,6 @@ Partial Public Module modMainProcedures
             If IO.File.Exists(strReportNameFullPath & ".pdf") Then
                 IO.File.Delete(strReportNameFullPath & ".pdf")
             End If
-            ' The report's engine job and temporary files are released.
-            rptDoc.Close()
-            rptDoc.Dispose()
 
         Catch ex As CascadedException
             ' A CascadedException is rethrown as is, so it is not wrapped a second time.
@@ -109,6 +108,11 @@ Partial Public Module modMainProcedures
             ' Any other exception is wrapped once in CascadedException before it leaves the
             ' method.
             Throw New CascadedException(ex)
+        Finally
+            ' The report's engine job and temporary files are released, also when the export or the
+            ' send throws.
+            rptDoc?.Close()
+            rptDoc?.Dispose()
         End Try
     End Sub
 
@@ -125,6 +129,9 @@ Partial Public Module modMainProcedures
     ''' This method is called from WCF Service and used by winform client via WCF webservice.  Can be called from Non-UI thread by any number of clients simultaneously and so MUST BE reentrant, to minimize the chance of creating deadlocks.
     ''' </remarks>
     Public Sub SendRemoteSiteProductSalesReport(ByVal dteStartDate As Date, ByVal dteEndDate As Date)
+        ' Declared ahead of the Try, so that the Finally can release it when the export or the
+        ' send throws.
+        Dim rptDoc As CrystalDecisions.CrystalReports.Engine.ReportDocument = Nothing
         Try
             ' Runs before the query below reads the product price and value columns.
             FixProductPricingBeforeReportExecution()
@@ -159,7 +166,6 @@ Partial Public Module modMainProcedures
             ' Same table name as the replenishment report, as rptSaleProducts2 expects.
             dtSalesProducts.TableName = "vwSalesProductSummary"
 
-            Dim rptDoc As CrystalDecisions.CrystalReports.Engine.ReportDocument
             rptDoc = New rptSaleProducts2
             rptDoc.PrintOptions.PaperOrientation = CrystalDecisions.Shared.PaperOrientation.Portrait
             rptDoc.SetDataSource(dtSalesProducts)
@@ -195,14 +201,16 @@ Partial Public Module modMainProcedures
             If IO.File.Exists(strReportNameFullPath & ".pdf") Then
                 IO.File.Delete(strReportNameFullPath & ".pdf")
             End If
-            ' The report's engine job and temporary files are released.
-            rptDoc.Close()
-            rptDoc.Dispose()
 
         Catch ex As CascadedException
             Throw
         Catch ex As Exception
             Throw New CascadedException(ex)
+        Finally
+            ' The report's engine job and temporary files are released, also when the export or the
+            ' send throws.
+            rptDoc?.Close()
+            rptDoc?.Dispose()
         End Try
     End Sub
 

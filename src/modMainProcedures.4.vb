@@ -19,6 +19,12 @@ Partial Public Module modMainProcedures
     ''' </summary>
     Public Sub SendRemoteSiteSalesReport(dteStartDate As Date, dteEndDate As Date)
 
+        ' Declared ahead of the Try, so that the Finally can release them when the export or the
+        ' send throws.
+        Dim DailyReport As rptSalesSummaryMain = Nothing
+        Dim DailyDetailsSubreportDoc As ReportDocument = Nothing
+        Dim ProductDetailsSubreportDoc As ReportDocument = Nothing
+
         Try
 
             ' Does Path Exist
@@ -93,7 +99,7 @@ Partial Public Module modMainProcedures
             ' -------------------------------------------------------------------------------------------
 
             ' Open The Main Report
-            Dim DailyReport As New rptSalesSummaryMain
+            DailyReport = New rptSalesSummaryMain
             DailyReport.PrintOptions.PaperOrientation = PaperOrientation.Portrait
 
             ' Pass The Dates
@@ -104,7 +110,7 @@ Partial Public Module modMainProcedures
             CType(DailyReport.ReportDefinition.ReportObjects("txtLicenseCompany"), TextObject).Text = Config.LicensedCompany
 
             ' Open Subreport
-            Dim DailyDetailsSubreportDoc As New ReportDocument()
+            DailyDetailsSubreportDoc = New ReportDocument()
             ' The name must match the subreport embedded in rptSalesSummaryMain. Each subreport is
             ' bound to its own data, not through the main report.
             Dim DailyDetailsSubreport = DailyReport.OpenSubreport("rptSalesSummarySubreport1.rpt")
@@ -153,7 +159,7 @@ Partial Public Module modMainProcedures
             ' -------------------------------------------------------------------------------------------
 
             ' Populate Productwise Subreport
-            Dim ProductDetailsSubreportDoc As New ReportDocument()
+            ProductDetailsSubreportDoc = New ReportDocument()
             ' This subreport gets only the grouped per-product rows, one per product code,
             ' description, catalogue price, value and weight base. ItemCost sums the product's
             ' current fldProductValue once per sold line, so three lines of a product valued 2.50
@@ -228,9 +234,6 @@ Partial Public Module modMainProcedures
                 ' exporting.
                 File.Delete(strFileName & ".pdf")
             End If
-            ' The report's engine job and temporary files are released.
-            DailyReport.Close()
-            DailyReport.Dispose()
 
         Catch ex As CascadedException
             ' Already wrapped further down, so it is rethrown unchanged rather than nested a
@@ -240,6 +243,13 @@ Partial Public Module modMainProcedures
         Catch ex As Exception
             ' Everything else is wrapped, so callers only need to handle CascadedException.
             Throw New CascadedException(ex)
+        Finally
+            ' The reports' engine jobs and temporary files are released, also when the export or the
+            ' send throws.
+            DailyReport?.Close()
+            DailyReport?.Dispose()
+            DailyDetailsSubreportDoc?.Dispose()
+            ProductDetailsSubreportDoc?.Dispose()
         End Try
 
     End Sub
@@ -249,6 +259,12 @@ Partial Public Module modMainProcedures
     ''' Sends the seven-day summary that ends on dtDate's day, whatever time dtDate carries.
     ''' </summary>
     Public Sub SendRemoteSiteSalesWeeklyReport(dtDate As Date)
+
+        ' Declared ahead of the Try, so that the Finally can release them when the export or the
+        ' send throws.
+        Dim DailyReport As rptSalesSummaryMain = Nothing
+        Dim DailyDetailsSubreportDoc As ReportDocument = Nothing
+        Dim ProductDetailsSubreportDoc As ReportDocument = Nothing
 
         Try
 
@@ -327,7 +343,7 @@ Partial Public Module modMainProcedures
             ' -------------------------------------------------------------------------------------------
 
             ' Open The Main Report
-            Dim DailyReport As New rptSalesSummaryMain
+            DailyReport = New rptSalesSummaryMain
             DailyReport.PrintOptions.PaperOrientation = PaperOrientation.Portrait
 
             ' Pass The Dates
@@ -336,7 +352,7 @@ Partial Public Module modMainProcedures
             CType(DailyReport.ReportDefinition.ReportObjects("txtLicenseCompany"), TextObject).Text = Config.LicensedCompany
 
             ' Open Subreport
-            Dim DailyDetailsSubreportDoc As New ReportDocument()
+            DailyDetailsSubreportDoc = New ReportDocument()
             Dim DailyDetailsSubreport = DailyReport.OpenSubreport("rptSalesSummarySubreport1.rpt")
             DailyDetailsSubreport.SetDataSource(objReportData)
 
@@ -381,7 +397,7 @@ Partial Public Module modMainProcedures
             ' -------------------------------------------------------------------------------------------
 
             ' Populate Productwise Subreport
-            Dim ProductDetailsSubreportDoc As New ReportDocument()
+            ProductDetailsSubreportDoc = New ReportDocument()
             Dim ProductDetailsSubreport = DailyReport.OpenSubreport("rptSalesSummarySubreport2.rpt")
 
             ProductDetailsSubreport.SetDataSource(objReportData_Sales)
@@ -436,15 +452,19 @@ Partial Public Module modMainProcedures
             If File.Exists(strFileName & ".pdf") Then
                 File.Delete(strFileName & ".pdf")
             End If
-            ' The report's engine job and temporary files are released.
-            DailyReport.Close()
-            DailyReport.Dispose()
 
         Catch ex As CascadedException
             Throw
 
         Catch ex As Exception
             Throw New CascadedException(ex)
+        Finally
+            ' The reports' engine jobs and temporary files are released, also when the export or the
+            ' send throws.
+            DailyReport?.Close()
+            DailyReport?.Dispose()
+            DailyDetailsSubreportDoc?.Dispose()
+            ProductDetailsSubreportDoc?.Dispose()
         End Try
 
     End Sub
@@ -454,6 +474,12 @@ Partial Public Module modMainProcedures
     ''' that day.
     ''' </summary>
     Public Sub SendRemoteSiteSalesMonthlyReport(dtDate As Date)
+
+        ' Declared ahead of the Try, so that the Finally can release them when the export or the
+        ' send throws.
+        Dim DailyReport As rptSalesSummaryMain = Nothing
+        Dim DailyDetailsSubreportDoc As ReportDocument = Nothing
+        Dim ProductDetailsSubreportDoc As ReportDocument = Nothing
 
         Try
 
@@ -534,7 +560,7 @@ Partial Public Module modMainProcedures
             ' -------------------------------------------------------------------------------------------
 
             ' Open The Main Report
-            Dim DailyReport As New rptSalesSummaryMain
+            DailyReport = New rptSalesSummaryMain
             DailyReport.PrintOptions.PaperOrientation = PaperOrientation.Portrait
 
             ' Pass The Dates
@@ -543,7 +569,7 @@ Partial Public Module modMainProcedures
             CType(DailyReport.ReportDefinition.ReportObjects("txtLicenseCompany"), TextObject).Text = Config.LicensedCompany
 
             ' Open Subreport
-            Dim DailyDetailsSubreportDoc As New ReportDocument()
+            DailyDetailsSubreportDoc = New ReportDocument()
             Dim DailyDetailsSubreport = DailyReport.OpenSubreport("rptSalesSummarySubreport1.rpt")
             DailyDetailsSubreport.SetDataSource(objReportData)
 
@@ -587,7 +613,7 @@ Partial Public Module modMainProcedures
             ' -------------------------------------------------------------------------------------------
 
             ' Populate Productwise Subreport
-            Dim ProductDetailsSubreportDoc As New ReportDocument()
+            ProductDetailsSubreportDoc = New ReportDocument()
             Dim ProductDetailsSubreport = DailyReport.OpenSubreport("rptSalesSummarySubreport2.rpt")
 
             ProductDetailsSubreport.SetDataSource(objReportData_Sales)
@@ -642,15 +668,19 @@ Partial Public Module modMainProcedures
             If File.Exists(strFileName & ".pdf") Then
                 File.Delete(strFileName & ".pdf")
             End If
-            ' The report's engine job and temporary files are released.
-            DailyReport.Close()
-            DailyReport.Dispose()
 
         Catch ex As CascadedException
             Throw
 
         Catch ex As Exception
             Throw New CascadedException(ex)
+        Finally
+            ' The reports' engine jobs and temporary files are released, also when the export or the
+            ' send throws.
+            DailyReport?.Close()
+            DailyReport?.Dispose()
+            DailyDetailsSubreportDoc?.Dispose()
+            ProductDetailsSubreportDoc?.Dispose()
         End Try
 
     End Sub
