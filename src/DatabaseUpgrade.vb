@@ -289,8 +289,8 @@ Public Class DatabaseUpgrade
     ''' The resource name must match the manifest resource name exactly.
     ''' </summary>
     Private Shared Function LoadSchema(strResource As String) As Valtatia.DatabaseUpgrade.Database
-        Using sSchemaSteam As IO.Stream = Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(strResource)
-            Return Schema.LoadSchema(sSchemaSteam)
+        Using sSchemaStream As IO.Stream = Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(strResource)
+            Return Schema.LoadSchema(sSchemaStream)
         End Using
     End Function
 
@@ -310,8 +310,8 @@ Public Class DatabaseUpgrade
         Return strResult
     End Function
 
-    Private Shared Sub ExecuteSql(strSql As String, scConnection As SqlConnection, stTransation As SqlTransaction)
-        Using scComm As New SqlCommand(strSql, scConnection, stTransation)
+    Private Shared Sub ExecuteSql(strSql As String, scConnection As SqlConnection, stTransaction As SqlTransaction)
+        Using scComm As New SqlCommand(strSql, scConnection, stTransaction)
             scComm.ExecuteNonQuery()
         End Using
     End Sub

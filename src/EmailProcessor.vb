@@ -36,7 +36,7 @@ Public NotInheritable Class EmailProcessor
     Private Const GOOGLE_OAUTH2_REDIRECT_URI As String = "http://127.0.0.1/"
     Private Const GOOGLE_OAUTH2_SCOPE As String = "https://www.googleapis.com/auth/gmail.compose openid profile email"
 
-    Private Shared ReadOnly __emailRegex As New Regex("^(?:([^<]*?)\s*<?)?([a-zA-Z0-9._%+-]+@[a-zA-Z0-9.-]+\.[a-zA-Z]{2,})>?$", RegexOptions.Compiled)
+    Private Shared ReadOnly _emailRegex As New Regex("^(?:([^<]*?)\s*<?)?([a-zA-Z0-9._%+-]+@[a-zA-Z0-9.-]+\.[a-zA-Z]{2,})>?$", RegexOptions.Compiled)
 
     Private Sub New()
     End Sub
@@ -63,7 +63,7 @@ Public NotInheritable Class EmailProcessor
         message.From = New MailAddress(config.SMTPEmailFrom)
 
         If (config.SMTPBypassSslErrors) Then
-            mailSender.SendMail(message, False, AddressOf CertificeBypassValidator)
+            mailSender.SendMail(message, False, AddressOf CertificateBypassValidator)
         Else
             mailSender.SendMail(message, False, Nothing)
         End If
@@ -211,7 +211,7 @@ Public NotInheritable Class EmailProcessor
         End Select
     End Function
 
-    Private Shared Function CertificeBypassValidator(sender As Object, certificate As X509Certificate, chain As X509Chain, sslPolicyErrors As SslPolicyErrors) As Boolean
+    Private Shared Function CertificateBypassValidator(sender As Object, certificate As X509Certificate, chain As X509Chain, sslPolicyErrors As SslPolicyErrors) As Boolean
         If sslPolicyErrors <> SslPolicyErrors.None Then
             Log.LogWarning(LOG_TAG, $"Bypassed SSL error(s) ""{sslPolicyErrors}"" for certificate subject {If(certificate?.Subject, "<null>")}, issuer {If(certificate?.Issuer, "<null>")}")
         End If
@@ -220,7 +220,7 @@ Public NotInheritable Class EmailProcessor
 
     Private Shared Function GetEmailIfValid(address As String) As MailAddress
 
-        If Not __emailRegex.IsMatch(address) Then
+        If Not _emailRegex.IsMatch(address) Then
             Return Nothing
         End If
 
@@ -252,7 +252,7 @@ Public NotInheritable Class EmailProcessor
         message.From = New MailAddress(config.SMTPEmailFrom)
 
         If config.SMTPBypassSslErrors Then
-            Await mailSender.SendMailAsync(message, False, AddressOf CertificeBypassValidator)
+            Await mailSender.SendMailAsync(message, False, AddressOf CertificateBypassValidator)
         Else
             Await mailSender.SendMailAsync(message, False, Nothing)
         End If

@@ -11,7 +11,7 @@ Public Class PluginScheduledTask
 	Public ReadOnly Property Usage As String
 	Public ReadOnly Property Parameters As List(Of ScheduledTask2ParamAttribute)
 
-#Region "Initsializers"
+#Region "Initializers"
 
 	''' <summary>
 	''' Parameters stays Nothing for tasks built through CreateFromIScheduledTask.

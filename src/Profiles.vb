@@ -178,7 +178,7 @@ Public Class Mail
         Await scAddCond.SendAsync(mmMessage)
     End Function
 
-    Public Shared Async Function AuthorizeIntractiveAsync(seCurrentProfile As SettingsEntry, fOwner As Form) As Task
+    Public Shared Async Function AuthorizeInteractiveAsync(seCurrentProfile As SettingsEntry, fOwner As Form) As Task
 
         Dim cncProfile As ConfigContainer = ConfigContainer.LoadShared(seCurrentProfile.SQLConnectionPCS)
         Dim spProfile As New ServiceProfile(seCurrentProfile, cncProfile)

@@ -6,7 +6,7 @@ Imports CrystalDecisions.Shared
 
 Imports Chilkat
 
-Imports ValtaTia.Logging
+Imports Valtatia.Logging
 Imports PlantControlSystem.Service.DataContracts
 
 Partial Public Module modMainProcedures
@@ -181,15 +181,15 @@ Partial Public Module modMainProcedures
 
             ' SalesAccount must exist as a parameter in rptSalesSummaryMain, and it needs a value
             ' before Export runs.
-            Dim parameterCusomerFields As ParameterFieldDefinition = DailyReport.DataDefinition.ParameterFields("SalesAccount")
-            parameters = parameterCusomerFields.CurrentValues
+            Dim parameterSalesAccount As ParameterFieldDefinition = DailyReport.DataDefinition.ParameterFields("SalesAccount")
+            parameters = parameterSalesAccount.CurrentValues
             ' Clearing first leaves exactly one discrete value; adding to the existing collection
             ' would keep any earlier value alongside it.
             parameters.Clear()
             parameters.Add(paramDailySales)
 
             ' Edits to the collection reach the report only once they are applied here.
-            parameterCusomerFields.ApplyCurrentValues(parameters)
+            parameterSalesAccount.ApplyCurrentValues(parameters)
             ' -----------------------------------------------------------------------------------------
 
             If File.Exists(strFileName & ".pdf") Then
@@ -409,12 +409,12 @@ Partial Public Module modMainProcedures
 
             paramDailySales.Value = GetSaleAccountDateRange(dteStartDate, dteEndDate)
 
-            Dim parameterCusomerFields As ParameterFieldDefinition = DailyReport.DataDefinition.ParameterFields("SalesAccount")
-            parameters = parameterCusomerFields.CurrentValues
+            Dim parameterSalesAccount As ParameterFieldDefinition = DailyReport.DataDefinition.ParameterFields("SalesAccount")
+            parameters = parameterSalesAccount.CurrentValues
             parameters.Clear()
             parameters.Add(paramDailySales)
 
-            parameterCusomerFields.ApplyCurrentValues(parameters)
+            parameterSalesAccount.ApplyCurrentValues(parameters)
             ' -----------------------------------------------------------------------------------------
 
             If File.Exists(strFileName & ".pdf") Then
@@ -625,12 +625,12 @@ Partial Public Module modMainProcedures
 
             paramDailySales.Value = GetSaleAccountDateRange(dteStartDate, dteEndDate)
 
-            Dim parameterCusomerFields As ParameterFieldDefinition = DailyReport.DataDefinition.ParameterFields("SalesAccount")
-            parameters = parameterCusomerFields.CurrentValues
+            Dim parameterSalesAccount As ParameterFieldDefinition = DailyReport.DataDefinition.ParameterFields("SalesAccount")
+            parameters = parameterSalesAccount.CurrentValues
             parameters.Clear()
             parameters.Add(paramDailySales)
 
-            parameterCusomerFields.ApplyCurrentValues(parameters)
+            parameterSalesAccount.ApplyCurrentValues(parameters)
             ' -----------------------------------------------------------------------------------------
 
             If File.Exists(strFileName & ".pdf") Then

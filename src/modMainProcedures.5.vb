@@ -19,14 +19,14 @@ Partial Public Module modMainProcedures
         Public ReadOnly Property Active As Boolean
         Public ReadOnly Property CurrentLevelCount As Decimal
         Public ReadOnly Property CurrentLevelWeight As Decimal
-        Public Property IncreseLevelCount As Decimal
+        Public Property IncreaseLevelCount As Decimal
         Public Property IncreaseLevelWeight As Decimal
         ''' <summary>
         ''' Example: a current count of 10 plus an increase of 2.5 gives 12.5.
         ''' </summary>
         Public ReadOnly Property NewLevelCount As Decimal
             Get
-                Return CurrentLevelCount + IncreseLevelCount
+                Return CurrentLevelCount + IncreaseLevelCount
             End Get
         End Property
         Public ReadOnly Property NewLevelWeight As Decimal
@@ -41,7 +41,7 @@ Partial Public Module modMainProcedures
         ''' </summary>
         Public ReadOnly Property Dirty As Boolean
             Get
-                Return IncreseLevelCount <> 0 OrElse IncreaseLevelWeight <> 0
+                Return IncreaseLevelCount <> 0 OrElse IncreaseLevelWeight <> 0
             End Get
         End Property
         Public Sub New(strProductCode As String, blnActive As Boolean, decCurrentCount As Decimal, decCurrentWeight As Decimal)
@@ -52,7 +52,7 @@ Partial Public Module modMainProcedures
         End Sub
 
         Public Sub AddStock(decCount As Decimal, decWeight As Decimal)
-            IncreseLevelCount += decCount
+            IncreaseLevelCount += decCount
             IncreaseLevelWeight += decWeight
         End Sub
 
@@ -65,7 +65,7 @@ Partial Public Module modMainProcedures
             drNew("ProductCode") = ProductCode
             drNew("OrigCount") = CurrentLevelCount
             drNew("OrigWeight") = CurrentLevelWeight
-            drNew("AddCount") = IncreseLevelCount
+            drNew("AddCount") = IncreaseLevelCount
             drNew("AddWeight") = IncreaseLevelWeight
             drNew("NewCount") = NewLevelCount
             drNew("NewWeight") = NewLevelWeight
@@ -204,8 +204,8 @@ Public Class clsSettings
         End If
         If fiSourceFile.Exists Then
             Using fsSettingsFile = New System.IO.FileStream(fiSourceFile.FullName, IO.FileMode.Open)
-                Dim zsSerializer As New System.Xml.Serialization.XmlSerializer(GetType(clsSettings))
-                Dim csSettings As clsSettings = CType(zsSerializer.Deserialize(fsSettingsFile), clsSettings)
+                Dim xsSerializer As New System.Xml.Serialization.XmlSerializer(GetType(clsSettings))
+                Dim csSettings As clsSettings = CType(xsSerializer.Deserialize(fsSettingsFile), clsSettings)
                 fsSettingsFile.Close()
                 Return csSettings
             End Using
