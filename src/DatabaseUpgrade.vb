@@ -106,27 +106,27 @@ Public Class DatabaseUpgrade
                 Using scSmsConnection As New SqlConnection(seProfile.SQLConnectionSMS)
                     scSmsConnection.Open()
 
-                    Using stPcsTransaction As SqlTransaction = scSmsConnection.BeginTransaction()
-                        Dim vSmsDatabaseVersion As Version = GetDatabaseVersion(scSmsConnection, stPcsTransaction)
+                    Using stSmsTransaction As SqlTransaction = scSmsConnection.BeginTransaction()
+                        Dim vSmsDatabaseVersion As Version = GetDatabaseVersion(scSmsConnection, stSmsTransaction)
 
                         ' Same rule as PCS: only a strictly older database is upgraded.
                         If vSmsDatabaseVersion < vAssemblyVersion Then
                             Log.LogDebug(LOG_TAG, $"Upgrading {seProfile.Name} SMS database...")
 
                             ' Perform tasks before upgrade..
-                            Me.ProcessPreUpgradeSms(vSmsDatabaseVersion, vAssemblyVersion, seProfile, scSmsConnection, stPcsTransaction)
+                            Me.ProcessPreUpgradeSms(vSmsDatabaseVersion, vAssemblyVersion, seProfile, scSmsConnection, stSmsTransaction)
 
                             ' Apply schema changes...
-                            ApplySchema(scSmsConnection, stPcsTransaction, dSmsSchema, Me.RecordSql, $"Upgrading {seProfile.Name} SMS", seProfile.Name, "SMS", intProfileIndex, lstProfiles.Count)
+                            ApplySchema(scSmsConnection, stSmsTransaction, dSmsSchema, Me.RecordSql, $"Upgrading {seProfile.Name} SMS", seProfile.Name, "SMS", intProfileIndex, lstProfiles.Count)
 
                             ' Perform tasks after upgrade...
-                            Me.ProcessPostUpgradeSms(vSmsDatabaseVersion, vAssemblyVersion, seProfile, scSmsConnection, stPcsTransaction)
+                            Me.ProcessPostUpgradeSms(vSmsDatabaseVersion, vAssemblyVersion, seProfile, scSmsConnection, stSmsTransaction)
 
                             ' Write new database version...
-                            SetDatabaseVersion(vAssemblyVersion, scSmsConnection, stPcsTransaction)
+                            SetDatabaseVersion(vAssemblyVersion, scSmsConnection, stSmsTransaction)
                         End If
 
-                        stPcsTransaction.Commit()
+                        stSmsTransaction.Commit()
                     End Using
                     scSmsConnection.Close()
                 End Using
@@ -167,7 +167,7 @@ Public Class DatabaseUpgrade
 
     End Sub
 
-    Private Function ApplySchema(scConnection As SqlConnection, stTransaction As SqlTransaction, dSchema As Valtatia.DatabaseUpgrade.Database, blnRecordSql As Boolean, strStatus1 As String, strProfileName As String, strDatabaseName As String, intProfileIndex As Integer, intProfileCount As Integer) As Integer
+    Private Function ApplySchema(scConnection As SqlConnection, stTransaction As SqlTransaction, dSchema As Valtatia.DatabaseUpgrade.Database, blnRecordSql As Boolean, strStatus As String, strProfileName As String, strDatabaseName As String, intProfileIndex As Integer, intProfileCount As Integer) As Integer
         ' Only add and adjust options are set here, so the generated script doesn't drop existing
         ' tables or columns.
         Dim sUpgradeOptions As New UpgradeOptions() With {.ColumnsAddNew = True, .ColumnsSetDefaultValue = True, .ColumnsSetIdentity = True, .ForeignKeysAddNew = True, .ForeignKeysAdjustExisting = True,
@@ -176,7 +176,7 @@ Public Class DatabaseUpgrade
         Dim lstUpgradeScript As List(Of String)
         Dim lstWarnings As List(Of String)
 
-        RaiseEvent UpgradeStatus(Me, New UpgradeStatusEventArgs(strStatus1, "Examining database...", intProfileIndex, intProfileCount, 0, 0))
+        RaiseEvent UpgradeStatus(Me, New UpgradeStatusEventArgs(strStatus, "Examining database...", intProfileIndex, intProfileCount, 0, 0))
 
         ' Read inside the transaction so it sees changes made by the pre-upgrade tasks.
         dOldSchema = Schema.GetDatabaseSchema(scConnection, stTransaction)
@@ -188,7 +188,7 @@ Public Class DatabaseUpgrade
             IO.File.WriteAllText(IO.Path.Combine(ApplicationLogFolder, $"NewSchema-{strProfileName}-{strDatabaseName}-{Date.Now:yyyyMMddHHmmss}.sql"), Schema.SaveSchemaXmlString(dSchema))
         End If
 
-        RaiseEvent UpgradeStatus(Me, New UpgradeStatusEventArgs(strStatus1, "Generating actions...", intProfileIndex, intProfileCount, 0, 0))
+        RaiseEvent UpgradeStatus(Me, New UpgradeStatusEventArgs(strStatus, "Generating actions...", intProfileIndex, intProfileCount, 0, 0))
 
         lstWarnings = New List(Of String)
         lstUpgradeScript = Schema.GenerateUpgradeScripts(dOldSchema, dSchema, lstWarnings, sUpgradeOptions)
@@ -201,7 +201,7 @@ Public Class DatabaseUpgrade
         For intIndex As Integer = 0 To lstUpgradeScript.Count - 1
             ' With 5 commands this shows actions 1 to 5 of 5, while the progress value runs 0 to 4
             ' with a maximum of 4.
-            RaiseEvent UpgradeStatus(Me, New UpgradeStatusEventArgs(strStatus1, $"Performing action {intIndex + 1} of {lstUpgradeScript.Count}...", intProfileIndex, intProfileCount, intIndex, lstUpgradeScript.Count - 1))
+            RaiseEvent UpgradeStatus(Me, New UpgradeStatusEventArgs(strStatus, $"Performing action {intIndex + 1} of {lstUpgradeScript.Count}...", intProfileIndex, intProfileCount, intIndex, lstUpgradeScript.Count - 1))
 
             Try
                 Using scComm As New SqlCommand(lstUpgradeScript(intIndex), scConnection, stTransaction)

@@ -376,8 +376,8 @@ WHERE [fldServiceTasksID] = @fldServiceTasksID"
 
             ' Digits 1 to 7 run Sunday to Saturday, and any other character is skipped. For
             ' example, "246" gives Monday, Wednesday and Friday.
-            For Each strDayName As Char In arrData(2)
-                Select Case strDayName
+            For Each chrDay As Char In arrData(2)
+                Select Case chrDay
                     Case "1"c : sdowfScheduleDays = sdowfScheduleDays Or ScheduleDayOfWeekFlags.Sunday
                     Case "2"c : sdowfScheduleDays = sdowfScheduleDays Or ScheduleDayOfWeekFlags.Monday
                     Case "3"c : sdowfScheduleDays = sdowfScheduleDays Or ScheduleDayOfWeekFlags.Tuesday

@@ -135,19 +135,19 @@ Public Class Mail
 
         Select Case spProfile.Config.SMTPAuthMethod.ToLower
             Case String.Empty, "plain"
-                Dim scAddCond As New ExtendedSmtpClient(spProfile.Config.SMTPServer, spProfile.Config.SMTPPort) With {
+                Dim scSmtp As New ExtendedSmtpClient(spProfile.Config.SMTPServer, spProfile.Config.SMTPPort) With {
                     .Encryption = If(spProfile.Config.SMTPStartTLS, EncryptionMethod.StartTls, EncryptionMethod.Auto),
                     .AuthProvider = New SmtpAuthProviderUserPass(spProfile.Config.SMTPUser, If(Not String.IsNullOrEmpty(spProfile.Config.SMTPPassword), Crypto.DESDecryptString(spProfile.Config.SMTPPassword), String.Empty))
                 }
-                Await scAddCond.SendAsync(mmMessage)
+                Await scSmtp.SendAsync(mmMessage)
                 Exit Function
 
             Case "noauth"
-                Dim scAddCond As New ExtendedSmtpClient(spProfile.Config.SMTPServer, spProfile.Config.SMTPPort) With {
+                Dim scSmtp As New ExtendedSmtpClient(spProfile.Config.SMTPServer, spProfile.Config.SMTPPort) With {
                     .Encryption = If(spProfile.Config.SMTPStartTLS, EncryptionMethod.StartTls, EncryptionMethod.Auto),
                     .AuthProvider = New SmtpAuthProviderNoAuth()
                 }
-                Await scAddCond.SendAsync(mmMessage)
+                Await scSmtp.SendAsync(mmMessage)
                 Exit Function
 
             Case "msoauth2"
@@ -172,10 +172,10 @@ Public Class Mail
     Public Shared Async Function DevSendAsync(ByVal spProfile As ServiceProfile, ByVal mmMessage As MailMessage) As Task
         mmMessage.From = New MailAddress(My.Settings.DefaultSmtpUserDev)
 
-        Dim scAddCond As New ExtendedSmtpClient(My.Settings.DefaultSmtpHostDev, My.Settings.DefaultSmtpPortDev) With {
+        Dim scSmtp As New ExtendedSmtpClient(My.Settings.DefaultSmtpHostDev, My.Settings.DefaultSmtpPortDev) With {
                 .Encryption = If(spProfile.Config.SMTPStartTLS, EncryptionMethod.StartTls, EncryptionMethod.Auto)
             }
-        Await scAddCond.SendAsync(mmMessage)
+        Await scSmtp.SendAsync(mmMessage)
     End Function
 
     Public Shared Async Function AuthorizeInteractiveAsync(seCurrentProfile As SettingsEntry, fOwner As Form) As Task

@@ -40,7 +40,7 @@ Public Class ScheduledTaskList
 
     Private Sub lbTasks_DrawItem(sender As Object, e As System.Windows.Forms.DrawItemEventArgs) Handles lbTasks.DrawItem
 
-        Dim TaskCurrent As ServiceTask, LeftToDisplayValuesIn As Integer, TaskTypeWidth As Integer, PrintFormat As System.Drawing.StringFormat, PrintRectangle As Rectangle
+        Dim TaskCurrent As ServiceTask, IdColumnWidth As Integer, StatusWidth As Integer, PrintFormat As System.Drawing.StringFormat, PrintRectangle As Rectangle
 
         e.DrawBackground()
 
@@ -57,15 +57,15 @@ Public Class ScheduledTaskList
 
                 ' The ID column is as wide as "000" in the current font. With NoWrap and no
                 ' trimming, longer IDs are clipped at the column edge.
-                LeftToDisplayValuesIn = e.Graphics.MeasureString("000", e.Font, e.Bounds.Width, PrintFormat).Width
+                IdColumnWidth = e.Graphics.MeasureString("000", e.Font, e.Bounds.Width, PrintFormat).Width
                 ' "Disabled" is the longer status label, so this width fits both labels.
-                TaskTypeWidth = e.Graphics.MeasureString("Disabled", e.Font, e.Bounds.Width - 10 - LeftToDisplayValuesIn, PrintFormat).Width
+                StatusWidth = e.Graphics.MeasureString("Disabled", e.Font, e.Bounds.Width - 10 - IdColumnWidth, PrintFormat).Width
 
                 Using FontBrush As New SolidBrush(e.ForeColor)
-                    PrintRectangle = New Rectangle(e.Bounds.Left, e.Bounds.Top, LeftToDisplayValuesIn, e.Bounds.Height)
+                    PrintRectangle = New Rectangle(e.Bounds.Left, e.Bounds.Top, IdColumnWidth, e.Bounds.Height)
                     e.Graphics.DrawString(TaskCurrent.ServiceTasksID.ToString, e.Font, FontBrush, PrintRectangle, PrintFormat)
 
-                    PrintRectangle = New Rectangle(e.Bounds.Left + LeftToDisplayValuesIn + 10, e.Bounds.Top, TaskTypeWidth, e.Bounds.Height)
+                    PrintRectangle = New Rectangle(e.Bounds.Left + IdColumnWidth + 10, e.Bounds.Top, StatusWidth, e.Bounds.Height)
                     ' A task shows as enabled only when both its type and the task itself are
                     ' active.
                     e.Graphics.DrawString(IIf(TaskCurrent.ServiceTasksTypeActive AndAlso TaskCurrent.ServiceTasksActive, "Enabled", "Disabled"), e.Font, FontBrush, PrintRectangle, PrintFormat)
@@ -73,9 +73,9 @@ Public Class ScheduledTaskList
                     ' Room left after the ID and status columns and two 10-pixel gaps. For
                     ' example, 601 - 20 - 10 - 45 - 10 = 516. At zero or below, the description is
                     ' not drawn.
-                    Dim DescriptionLeft As Integer = e.Bounds.Width - LeftToDisplayValuesIn - 10 - TaskTypeWidth - 10
+                    Dim DescriptionLeft As Integer = e.Bounds.Width - IdColumnWidth - 10 - StatusWidth - 10
                     If DescriptionLeft > 0 Then
-                        PrintRectangle = New Rectangle(e.Bounds.Left + LeftToDisplayValuesIn + 10 + TaskTypeWidth + 10, e.Bounds.Top, DescriptionLeft, e.Bounds.Height)
+                        PrintRectangle = New Rectangle(e.Bounds.Left + IdColumnWidth + 10 + StatusWidth + 10, e.Bounds.Top, DescriptionLeft, e.Bounds.Height)
                         e.Graphics.DrawString(TaskCurrent.ServiceTasksDescription, e.Font, FontBrush, PrintRectangle, PrintFormat)
                     End If
 

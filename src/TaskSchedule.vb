@@ -44,13 +44,13 @@ Public Class TaskSchedule
 
   Public Property ScheduleIntervalMinutes As Double
     Get
-      Return m_dblScheduleTimeMinutes
+      Return m_dblScheduleIntervalMinutes
     End Get
     Set(value As Double)
-      SetValue(m_dblScheduleTimeMinutes, value)
+      SetValue(m_dblScheduleIntervalMinutes, value)
     End Set
   End Property
-  Private m_dblScheduleTimeMinutes As Double
+  Private m_dblScheduleIntervalMinutes As Double
 
   Public Property ScheduleDays As ScheduleDayOfWeekFlags
     Get

@@ -83,9 +83,9 @@ Public Class UIConnectionStringEditor
 
 	Public Overrides Function EditValue(context As ITypeDescriptorContext, provider As IServiceProvider, value As Object) As Object
 		Dim wfesEditorSvc As IWindowsFormsEditorService = DirectCast(provider.GetService(GetType(IWindowsFormsEditorService)), IWindowsFormsEditorService)
-		Dim strPath As String = DirectCast(value, String)
+		Dim strConnectionString As String = DirectCast(value, String)
 
-		If wfesEditorSvc Is Nothing OrElse strPath Is Nothing Then
+		If wfesEditorSvc Is Nothing OrElse strConnectionString Is Nothing Then
 			Return value
 		End If
 

@@ -36,7 +36,7 @@ Partial Class frmDebug
         Me.mnuTest = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuTestScheduler = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuTestTestPlugins = New System.Windows.Forms.ToolStripMenuItem()
-        Me.mnuOAuth2 = New System.Windows.Forms.ToolStripMenuItem()
+        Me.mnuConfig = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuConfigSettings = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuConfigGlobalConfig = New System.Windows.Forms.ToolStripMenuItem()
         Me.butStartStopDaemon = New System.Windows.Forms.Button()
@@ -140,7 +140,7 @@ Partial Class frmDebug
         '
         'MenuStrip1
         '
-        Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuTest, Me.mnuOAuth2})
+        Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuFile, Me.mnuTest, Me.mnuConfig})
         Me.MenuStrip1.Location = New System.Drawing.Point(0, 0)
         Me.MenuStrip1.Name = "MenuStrip1"
         Me.MenuStrip1.Size = New System.Drawing.Size(707, 24)
@@ -180,12 +180,12 @@ Partial Class frmDebug
         Me.mnuTestTestPlugins.Size = New System.Drawing.Size(145, 22)
         Me.mnuTestTestPlugins.Text = "Test &Plugins..."
         '
-        'mnuOAuth2
+        'mnuConfig
         '
-        Me.mnuOAuth2.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuConfigSettings, Me.mnuConfigGlobalConfig})
-        Me.mnuOAuth2.Name = "mnuOAuth2"
-        Me.mnuOAuth2.Size = New System.Drawing.Size(55, 20)
-        Me.mnuOAuth2.Text = "Config"
+        Me.mnuConfig.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuConfigSettings, Me.mnuConfigGlobalConfig})
+        Me.mnuConfig.Name = "mnuConfig"
+        Me.mnuConfig.Size = New System.Drawing.Size(55, 20)
+        Me.mnuConfig.Text = "Config"
         '
         'mnuConfigSettings
         '
@@ -273,7 +273,7 @@ Partial Class frmDebug
     Friend WithEvents mnuTest As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents mnuTestScheduler As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents butStartStopDaemon As System.Windows.Forms.Button
-    Friend WithEvents mnuOAuth2 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuConfig As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents mnuConfigSettings As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents mnuTestTestPlugins As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents mnuConfigGlobalConfig As System.Windows.Forms.ToolStripMenuItem

@@ -160,9 +160,9 @@ Public Class frmDebug
         ' Cleared first, because LoadForm runs again after the settings dialog and would otherwise
         ' duplicate profiles.
         m_lstProfiles.Clear()
-        For Each stEntry In Settings.Profiles
-            Dim cfConfig = ConfigContainer.Load(stEntry.SQLConnectionPCS)
-            m_lstProfiles.Add(New ServiceProfile(stEntry, cfConfig))
+        For Each seEntry In Settings.Profiles
+            Dim cfConfig = ConfigContainer.Load(seEntry.SQLConnectionPCS)
+            m_lstProfiles.Add(New ServiceProfile(seEntry, cfConfig))
         Next
     End Sub
 

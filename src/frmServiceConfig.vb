@@ -8,7 +8,7 @@ Public Class frmServiceConfig
     Private m_blTaskSchedules As BindingList(Of DbPcsServiceTask)
     Private m_seCurrentProfile As SettingsEntry
 
-    Private Sub frmTaskConfig_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmServiceConfig_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         LoadPlugins()
         LoadProfiles()
     End Sub

@@ -32,7 +32,7 @@ Module modMain
 			' is running.
 			If astrArgs(i).ToLower = "-?" OrElse astrArgs(i).ToLower = "/?" Then
 				' Uh, some help is needed.
-				ShowConfig()
+				ShowHelp()
 				Return
 
 			ElseIf astrArgs(i).ToLower = "-service" OrElse astrArgs(i).ToLower = "/service" Then
@@ -143,7 +143,7 @@ Module modMain
 		SingleAppDetector.ReleaseSingleInstance()
 	End Sub
 
-	Private Sub ShowConfig()
+	Private Sub ShowHelp()
 		Console.WriteLine("Command line options:")
 		Console.WriteLine("    -service                 Start as a Windows service")
 		Console.WriteLine("    -config                  Show configuration dialog")
@@ -159,10 +159,10 @@ Module modMain
 	End Sub
 
 	Private Sub StartConfig()
-		Dim i As New StaThreadProc()
+		Dim stpThread As New StaThreadProc()
 
 		Log.LogInfo("Starting configuration")
-		i.Run(Sub()
+		stpThread.Run(Sub()
 				  Using f As New frmServiceConfig()
 					  Application.Run(f)
 				  End Using
@@ -172,10 +172,10 @@ Module modMain
 	End Sub
 
 	Private Sub StartDebugConsole()
-		Dim i As New StaThreadProc()
+		Dim stpThread As New StaThreadProc()
 
 		Log.LogInfo("Starting debug console")
-		i.Run(Sub()
+		stpThread.Run(Sub()
 				  Using f As New frmDebug()
 					  Application.Run(f)
 				  End Using

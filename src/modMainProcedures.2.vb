@@ -16,7 +16,7 @@ Partial Public Module modMainProcedures
     Public Sub ProcessHQDeliveriestoRemoteSite(ByVal dtDate As Date)
         Dim sDeliveries As New List(Of Long)
         Dim lngOrderID As Long
-        Dim sqlCommand As String
+        Dim strSQL As String
         Dim sProducts As New Dictionary(Of String, UpdatedProduct)
         Try
             Using connection As New SqlConnection(Settings.SQLConnectionPCS)
@@ -61,8 +61,8 @@ Partial Public Module modMainProcedures
                                         ' between this read and the UPDATE. Reading the whole
                                         ' table this way is what makes deadlock error 1205
                                         ' possible here.
-                                        sqlCommand = "SELECT [fldProductCode], [fldProductActive], [fldProductLevel], [fldProductLevelWeight] FROM [Product] WITH (UPDLOCK,ROWLOCK)"
-                                        Using sc As New SqlCommand(sqlCommand, connection, transaction)
+                                        strSQL = "SELECT [fldProductCode], [fldProductActive], [fldProductLevel], [fldProductLevelWeight] FROM [Product] WITH (UPDLOCK,ROWLOCK)"
+                                        Using sc As New SqlCommand(strSQL, connection, transaction)
                                             Using dr As SqlDataReader = sc.ExecuteReader()
                                                 ' sProducts is shared across orders and attempts.
                                                 ' Clearing it drops the Dirty objects from the
@@ -109,8 +109,8 @@ Partial Public Module modMainProcedures
                                         ' This counts the UPDATE statements issued, not the rows
                                         ' the database reports as affected.
                                         Dim rowCount As Integer = 0
-                                        sqlCommand = "UPDATE [Product] SET [fldProductLevel] = @fldProductLevel, [fldProductLevelWeight] = @fldProductLevelWeight WHERE [fldProductCode] = @fldProductCode;"
-                                        Using saveCommand As New SqlCommand(sqlCommand, connection, transaction)
+                                        strSQL = "UPDATE [Product] SET [fldProductLevel] = @fldProductLevel, [fldProductLevelWeight] = @fldProductLevelWeight WHERE [fldProductCode] = @fldProductCode;"
+                                        Using saveCommand As New SqlCommand(strSQL, connection, transaction)
                                             ' The parameters are created once and reassigned for
                                             ' each product, so one command serves every row.
                                             saveCommand.Parameters.Add("@fldProductCode", SqlDbType.VarChar)
@@ -373,14 +373,14 @@ Partial Public Module modMainProcedures
 
     ''' <summary>
     ''' Inactive rows are loaded before active ones, so where an EAN or PLU code repeats, the active
-    ''' row overwrites the inactive one. productCodeToProductID_Inactive ends up holding both
+    ''' row overwrites the inactive one. productCodeToProductID ends up holding both
     ''' inactive and active SMS products. The EAN is then joined to the SMS ProductID through the
     ''' product code.
     ''' </summary>
     Private Function GetEANToProductIDDictionary(ByVal scConnectionPCS As SqlConnection,
                                           ByVal scConnectionSMS As SqlConnection) As Dictionary(Of String, Integer)
         Dim eanToProductCode As New Dictionary(Of String, String)
-        Dim productCodeToProductID_Inactive As New Dictionary(Of String, Integer)
+        Dim productCodeToProductID As New Dictionary(Of String, Integer)
         Dim eanToProductID As New Dictionary(Of String, Integer)
 
         Dim sCMD As String = "SELECT [fldProductEANBarcode], [fldProductCode] FROM [PRODUCT] WHERE [fldProductActive] = 0;"
@@ -415,10 +415,10 @@ Partial Public Module modMainProcedures
         Using scCommand As New SqlCommand(sCMD, scConnectionSMS)
             Using drReader As SqlDataReader = scCommand.ExecuteReader()
                 While drReader.Read()
-                    If productCodeToProductID_Inactive.ContainsKey(CStr(drReader(0))) Then
-                        productCodeToProductID_Inactive(CStr(drReader(0))) = CInt(drReader(1))
+                    If productCodeToProductID.ContainsKey(CStr(drReader(0))) Then
+                        productCodeToProductID(CStr(drReader(0))) = CInt(drReader(1))
                     Else
-                        productCodeToProductID_Inactive.Add(CStr(drReader(0)), CInt(drReader(1)))
+                        productCodeToProductID.Add(CStr(drReader(0)), CInt(drReader(1)))
                     End If
                 End While
                 drReader.Close()
@@ -429,10 +429,10 @@ Partial Public Module modMainProcedures
         Using scCommand As New SqlCommand(sCMD, scConnectionSMS)
             Using drReader As SqlDataReader = scCommand.ExecuteReader()
                 While drReader.Read()
-                    If productCodeToProductID_Inactive.ContainsKey(CStr(drReader(0))) Then
-                        productCodeToProductID_Inactive(CStr(drReader(0))) = CInt(drReader(1))
+                    If productCodeToProductID.ContainsKey(CStr(drReader(0))) Then
+                        productCodeToProductID(CStr(drReader(0))) = CInt(drReader(1))
                     Else
-                        productCodeToProductID_Inactive.Add(CStr(drReader(0)), CInt(drReader(1)))
+                        productCodeToProductID.Add(CStr(drReader(0)), CInt(drReader(1)))
                     End If
                 End While
                 drReader.Close()
@@ -441,8 +441,8 @@ Partial Public Module modMainProcedures
 
         ' EANs whose product code has no SMS product are left out.
         For Each kvpEAN As KeyValuePair(Of String, String) In eanToProductCode
-            If productCodeToProductID_Inactive.ContainsKey(kvpEAN.Value) Then
-                eanToProductID.Add(kvpEAN.Key, productCodeToProductID_Inactive(kvpEAN.Value))
+            If productCodeToProductID.ContainsKey(kvpEAN.Value) Then
+                eanToProductID.Add(kvpEAN.Key, productCodeToProductID(kvpEAN.Value))
             End If
         Next
 

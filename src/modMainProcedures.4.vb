@@ -35,16 +35,16 @@ Partial Public Module modMainProcedures
 
             ' Check Start Date Is Not Equal To End Date
             Dim strFileName As String = ""
-            ' strTempName feeds the file name, the mail subject and the body, so changing it
+            ' strReportName feeds the file name, the mail subject and the body, so changing it
             ' changes all three.
-            Dim strTempName As String = "Plant Control System Remote Site Daily Sales Summary"
+            Dim strReportName As String = "Plant Control System Remote Site Daily Sales Summary"
             ' Compare date parts only, so one day with differing times still gets the single-date
             ' file name.
             If dteStartDate.Date = dteEndDate.Date Then
                 ' Dashes rather than slashes, because "/" cannot appear in a Windows file name.
-                strFileName = "C:\Plant Control System Reports\" & strTempName & " " & dteStartDate.ToString("dd-MM-yyyy")
+                strFileName = "C:\Plant Control System Reports\" & strReportName & " " & dteStartDate.ToString("dd-MM-yyyy")
             Else
-                strFileName = "C:\Plant Control System Reports\" & strTempName & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy")
+                strFileName = "C:\Plant Control System Reports\" & strReportName & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy")
             End If
 
             Dim strSQL As String = ""
@@ -218,8 +218,8 @@ Partial Public Module modMainProcedures
             objMail.To = Config.DefaulEmailShopSales
             ' The subject always shows both dates, even for a single day. Only the date part is
             ' printed, so an end at 23:59:59.9999999 shows as that day.
-            objMail.Subject = strTempName & " " & Config.SiteName & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy")
-            objMail.Body = strTempName & " - See Attached PDF File For Further Information"
+            objMail.Subject = strReportName & " " & Config.SiteName & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy")
+            objMail.Body = strReportName & " - See Attached PDF File For Further Information"
 
             ' Add Attachments
             objMail.Attachments.Add(strFileName & ".pdf")
@@ -283,13 +283,13 @@ Partial Public Module modMainProcedures
 
             ' Check Start Date Is Not Equal To End Date
             Dim strFileName As String = ""
-            Dim strTempName As String = "Plant Control System Remote Site Weekly Sales Summary"
+            Dim strReportName As String = "Plant Control System Remote Site Weekly Sales Summary"
             ' Start and end always fall on different days here, so the file always takes the
             ' two-date name.
             If dteStartDate.Date = dteEndDate.Date Then
-                strFileName = "C:\Plant Control System Reports\" & strTempName & " " & dteStartDate.ToString("dd-MM-yyyy")
+                strFileName = "C:\Plant Control System Reports\" & strReportName & " " & dteStartDate.ToString("dd-MM-yyyy")
             Else
-                strFileName = "C:\Plant Control System Reports\" & strTempName & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy")
+                strFileName = "C:\Plant Control System Reports\" & strReportName & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy")
             End If
 
             Dim strSQL As String = ""
@@ -439,8 +439,8 @@ Partial Public Module modMainProcedures
             Dim objMail As New Mail
 
             objMail.To = Config.DefaulEmailShopSales
-            objMail.Subject = strTempName & " " & Config.SiteName & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy")
-            objMail.Body = strTempName & " - See Attached PDF File For Further Information"
+            objMail.Subject = strReportName & " " & Config.SiteName & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy")
+            objMail.Body = strReportName & " - See Attached PDF File For Further Information"
 
             ' Add Attachments
             objMail.Attachments.Add(strFileName & ".pdf")
@@ -500,13 +500,13 @@ Partial Public Module modMainProcedures
 
             ' Check Start Date Is Not Equal To End Date
             Dim strFileName As String = ""
-            Dim strTempName As String = "Plant Control System Remote Site Monthly Sales Summary"
+            Dim strReportName As String = "Plant Control System Remote Site Monthly Sales Summary"
             ' Only a dtDate on the 2nd makes start and end land on the same day (the 1st), and
             ' then the file takes the single-date name.
             If dteStartDate.Date = dteEndDate.Date Then
-                strFileName = "C:\Plant Control System Reports\" & strTempName & " " & dteStartDate.ToString("dd-MM-yyyy")
+                strFileName = "C:\Plant Control System Reports\" & strReportName & " " & dteStartDate.ToString("dd-MM-yyyy")
             Else
-                strFileName = "C:\Plant Control System Reports\" & strTempName & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy")
+                strFileName = "C:\Plant Control System Reports\" & strReportName & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy")
             End If
 
             Dim strSQL As String = ""
@@ -655,8 +655,8 @@ Partial Public Module modMainProcedures
             Dim objMail As New Mail
 
             objMail.To = Config.DefaulEmailShopSales
-            objMail.Subject = strTempName & " " & Config.SiteName & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy")
-            objMail.Body = strTempName & " - See Attached PDF File For Further Information"
+            objMail.Subject = strReportName & " " & Config.SiteName & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy")
+            objMail.Body = strReportName & " - See Attached PDF File For Further Information"
 
             ' Add Attachments
             objMail.Attachments.Add(strFileName & ".pdf")

@@ -6,7 +6,7 @@ Namespace My
     Public Class frmTestPlugins
         Public Property Profile As ServiceProfile
 
-        Private Sub frmPlugins_Load(sender As Object, e As EventArgs) Handles Me.Load
+        Private Sub frmTestPlugins_Load(sender As Object, e As EventArgs) Handles Me.Load
             LoadPlugins()
         End Sub
 
@@ -34,7 +34,7 @@ Namespace My
         ''' <summary>
         ''' Handles Button5, the Close button.
         ''' </summary>
-        Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button5.Click
+        Private Sub Button5_Click(sender As Object, e As EventArgs) Handles Button5.Click
 
             Me.Close()
 
