@@ -15,12 +15,11 @@ Public Class CachedrptSalesSummaryMain
     End Sub
 
     Public Overridable Function CreateReport() As ReportDocument Implements ICachedReport.CreateReport
-        Dim document2 As New rptSalesSummaryMain
-        Dim document As ReportDocument = document2
+        Dim rpt As New rptSalesSummaryMain
         ' Each call builds a new report instance and hands it this component's Site, which is
         ' Nothing when the component is not sited.
-        document2.Site = Me.Site
-        Return document
+        rpt.Site = Me.Site
+        Return rpt
     End Function
 
     Public Overridable Function GetCustomizedCacheKey(ByVal request As RequestContext) As String Implements ICachedReport.GetCustomizedCacheKey

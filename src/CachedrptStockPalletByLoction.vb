@@ -15,12 +15,11 @@ Public Class CachedrptStockPalletByLoction
     End Sub
 
     Public Overridable Function CreateReport() As ReportDocument Implements ICachedReport.CreateReport
-        Dim document2 As New rptStockPalletByLoction
-        Dim document As ReportDocument = document2
+        Dim rpt As New rptStockPalletByLoction
         ' A new report instance is built on every call and takes this component's Site, which is
         ' Nothing when the component is not sited.
-        document2.Site = Me.Site
-        Return document
+        rpt.Site = Me.Site
+        Return rpt
     End Function
 
     Public Overridable Function GetCustomizedCacheKey(ByVal request As RequestContext) As String Implements ICachedReport.GetCustomizedCacheKey

@@ -32,8 +32,7 @@ Public Class GoogleEmailOAuth2KeyStore
         If Me.m_oatToken Is Nothing Then
             Me.WriteToken(String.Empty)
         Else
-            Dim strJson As String = Newtonsoft.Json.JsonConvert.SerializeObject(Me.m_oatToken)
-            Me.WriteToken(strJson)
+            Me.WriteToken(Newtonsoft.Json.JsonConvert.SerializeObject(Me.m_oatToken))
         End If
     End Sub
 

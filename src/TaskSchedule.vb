@@ -216,7 +216,7 @@ Public Class TaskSchedule
             Dim dtLimit As Date = NextSchedule.AddDays(8)
             Do
               dtNextScheduledDay = dtNextScheduledDay.AddDays(1)
-              If (((ScheduleDays And ScheduleDayOfWeekFlags.Sunday) <> 0) AndAlso (CInt(dtNextScheduledDay.DayOfWeek) = 0)) OrElse
+              If (((ScheduleDays And ScheduleDayOfWeekFlags.Sunday) <> 0) AndAlso (dtNextScheduledDay.DayOfWeek = DayOfWeek.Sunday)) OrElse
                  (((ScheduleDays And ScheduleDayOfWeekFlags.Monday) <> 0) AndAlso (dtNextScheduledDay.DayOfWeek = DayOfWeek.Monday)) OrElse
                  (((ScheduleDays And ScheduleDayOfWeekFlags.Tuesday) <> 0) AndAlso (dtNextScheduledDay.DayOfWeek = DayOfWeek.Tuesday)) OrElse
                  (((ScheduleDays And ScheduleDayOfWeekFlags.Wednesday) <> 0) AndAlso (dtNextScheduledDay.DayOfWeek = DayOfWeek.Wednesday)) OrElse
